@@ -14,7 +14,7 @@
 
     <script type="text/javascript">
 
-        function sendDeviceCode(type, val) {
+        function UseThisDevice(val, type) {
 
             var deviceUseBtn = document.getElementById('<%= btnUseDevice.ClientID %>');
 

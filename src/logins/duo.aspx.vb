@@ -704,7 +704,7 @@ Public Class logins_duo
                                 DeviceName = newArr(iDev)("name")
                             End If
 
-                            sb.AppendFormat("<tr><td>{0}</td><td style='height: 23px;'>{1}</td><td><a class='stLink2' style='cursor: pointer;' onclick='UseThisDevice(&#34;" + newArr(iDev)("device") + "&#34;, &#34;phone&#34;)'>Use Device</a></td></tr>", "<strong>Device</strong>", DeviceName)
+                            sb.AppendFormat("<tr><td>{0}</td><td style='height: 23px;'>{1}</td><td><a class='stLink2' style='cursor: pointer;' onclick='UseThisDevice(&#34;" + newArr(iDev)("device") + "&#34;, &#34;sms&#34;)'>Use Device</a></td></tr>", "<strong>Device</strong>", DeviceName)
 
                         Next
                         sb.AppendFormat("</table>")
