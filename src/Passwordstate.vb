@@ -30,12 +30,11 @@ Namespace Passwordstate
 
         ' Copies each column of the first row into the session, under the column's name.
         Private Sub LoadIntoSession(ByVal dt As DataTable)
-            For Each dr As DataRow In dt.Rows
+            If dt.Rows.Count > 0 Then
                 For Each dc As DataColumn In dt.Columns
-                    HttpContext.Current.Session(dc.ColumnName) = dr(dc)
+                    HttpContext.Current.Session(dc.ColumnName) = dt.Rows(0)(dc)
                 Next
-                Exit For
-            Next
+            End If
         End Sub
 
         Public Sub QuerySystemSettings()

@@ -64,8 +64,9 @@ Public Class Browser
         Return Output.Trim()
     End Function
 
-    Public Shared Function LastSmsPasscode() As String
-        Return File.ReadAllLines(Path.Combine(Root, "stubs/Duo/sms-outbox.txt")).Last().Split(" "c).Last()
+    ' The last SMS in the Duo stand-in's outbox: the number, then the passcode.
+    Public Shared Function LastSms() As String
+        Return File.ReadAllLines(Path.Combine(Root, "stubs/Duo/sms-outbox.txt")).Last()
     End Function
 
 End Class

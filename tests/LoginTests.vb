@@ -80,7 +80,7 @@ Public Class LoginTests
         b.Post("SendSMSButton")
         Assert.Contains("UseThisDevice(&#34;" & BobDeniedDevice & "&#34;, &#34;sms&#34;)", b.Body)
         b.Post("btnUseDevice", New Dictionary(Of String, String) From {{"hfDeviceIdSms", BobDeniedDevice}})
-        Assert.StartsWith("+1 555 0103 ", File.ReadAllLines(Path.Combine(Browser.Root, "stubs/Duo/sms-outbox.txt")).Last())
+        Assert.StartsWith("+1 555 0103 ", Browser.LastSms())
     End Sub
 
     <Fact>
@@ -88,7 +88,7 @@ Public Class LoginTests
         Dim b = Browser.Login("alice")
         b.Post("SendSMSButton")
         Assert.Equal("Status: Waiting for SMS Code to be Accepted", b.Status)
-        b.Post("btnLoginAfterPasscode", New Dictionary(Of String, String) From {{"txtPassCode", Browser.LastSmsPasscode()}})
+        b.Post("btnLoginAfterPasscode", New Dictionary(Of String, String) From {{"txtPassCode", Browser.LastSms().Split(" "c).Last()}})
         AssertSignedIn(b, "alice")
     End Sub
 
