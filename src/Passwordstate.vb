@@ -71,10 +71,11 @@ Namespace Passwordstate
             AddAuditing("Login Attempt Failed", Text, 0, 0)
 
             Dim dt = Query("SELECT EmailAddress FROM UserAccounts WHERE UserID = @p0", UserID)
-            If dt.Rows.Count > 0 AndAlso dt.Rows(0)("EmailAddress").ToString() <> "" Then
+            Dim EmailAddress As String = If(dt.Rows.Count > 0, dt.Rows(0)("EmailAddress").ToString(), "")
+            If EmailAddress <> "" Then
                 ' Mono's SmtpClient reads no delivery method from the configuration, so it is taken from there here
                 Dim Settings As SmtpSection = ConfigurationManager.GetSection("system.net/mailSettings/smtp")
-                Using Message As New MailMessage(Settings.From, dt.Rows(0)("EmailAddress").ToString(), "Failed Login Attempt", Text)
+                Using Message As New MailMessage(Settings.From, EmailAddress, "Failed Login Attempt", Text)
                     Dim Client As New SmtpClient()
                     If Settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
                         Client.DeliveryMethod = Settings.DeliveryMethod
