@@ -39,7 +39,14 @@ Public Class logins_duo
     Protected WithEvents hfDeviceIdPush As System.Web.UI.WebControls.HiddenField
     Protected WithEvents form1 As System.Web.UI.HtmlControls.HtmlForm
 
-    Public Shared Counter As Integer = 0
+    Public Property Counter As Integer
+        Get
+            Return ViewState("Counter")
+        End Get
+        Set(ByVal value As Integer)
+            ViewState("Counter") = value
+        End Set
+    End Property
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
