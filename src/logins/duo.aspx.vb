@@ -900,10 +900,10 @@ Public Class logins_duo
                     If Result.ContainsKey("txid") Then
 
                         Dim paramList2 As Dictionary(Of String, String) = New Dictionary(Of String, String)
-                        paramList("txid") = Result("txid").ToString
-                        paramList("ipaddr") = ip
+                        paramList2("txid") = Result("txid").ToString
+                        paramList2("ipaddr") = ip
 
-                        Dim status = obj_DuoAPI.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", paramList)
+                        Dim status = obj_DuoAPI.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", paramList2)
 
                         If status.ContainsKey("result") Then
 
