@@ -52,7 +52,7 @@ Public Class logins_duo
 
         If Page.IsPostBack = False Then
 
-            Session.Timeout = "1440"
+            Session.Timeout = 1440
             litHead.Text = Environment.NewLine & ReturnCSSStyling()
             CheckMaintenanceModeStatus(False)
 
@@ -102,15 +102,15 @@ Public Class logins_duo
 
     Protected Sub btnUseDevice_Click(sender As Object, e As EventArgs) Handles btnUseDevice.Click
 
-        If hfDeviceIdSms.Value.ToString <> "" AndAlso hfDeviceIdPhone.Value.ToString = "" AndAlso hfDeviceIdPush.Value.ToString = "" Then
+        If hfDeviceIdSms.Value <> "" AndAlso hfDeviceIdPhone.Value = "" AndAlso hfDeviceIdPush.Value = "" Then
             'send sms
             CallSmsCode(hfDeviceIdSms.Value)
         End If
-        If hfDeviceIdPhone.Value.ToString <> "" AndAlso hfDeviceIdSms.Value.ToString = "" AndAlso hfDeviceIdPush.Value.ToString = "" Then
+        If hfDeviceIdPhone.Value <> "" AndAlso hfDeviceIdSms.Value = "" AndAlso hfDeviceIdPush.Value = "" Then
             'send phone
             CallPhoneCode(hfDeviceIdPhone.Value)
         End If
-        If hfDeviceIdPhone.Value.ToString = "" AndAlso hfDeviceIdSms.Value.ToString = "" AndAlso hfDeviceIdPush.Value.ToString <> "" Then
+        If hfDeviceIdPhone.Value = "" AndAlso hfDeviceIdSms.Value = "" AndAlso hfDeviceIdPush.Value <> "" Then
             'send push
             CallPushCode(hfDeviceIdPush.Value)
         End If
@@ -121,8 +121,7 @@ Public Class logins_duo
 
     Sub QueryDuoSettings()
 
-        Dim dt As New DataTable
-        dt = SystemSetting.QueryDuoSettings()
+        Dim dt = SystemSetting.QueryDuoSettings()
 
         For Each dr As DataRow In dt.Rows
 
@@ -310,8 +309,7 @@ Public Class logins_duo
             DisableControls("push")
             Timer1.Enabled = True
 
-            Dim str2 As String = "SendPushButton2_Click();"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", str2.ToString, True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "MyJavaScript", "SendPushButton2_Click();", True)
 
         End If
 
@@ -428,11 +426,11 @@ Public Class logins_duo
 
         Catch error1 As Exception
 
-            If error1.Message.ToString.Contains("no capable device") Then
+            If error1.Message.Contains("no capable device") Then
                 StatusLabel.Text = "Status: No Device Found for User."
                 StatusLabel.ForeColor = Color.Red
             Else
-                StatusLabel.Text = "Status: " & error1.Message.ToString
+                StatusLabel.Text = "Status: " & error1.Message
                 StatusLabel.ForeColor = Color.Red
             End If
 
@@ -460,11 +458,11 @@ Public Class logins_duo
 
         For Each DuoObj As Object In Devices
             For Each KVP As KeyValuePair(Of String, Object) In DuoObj
-                If KVP.Key.ToString = "device" Then
+                If KVP.Key = "device" Then
                     DeviceID = KVP.Value.ToString
                 End If
 
-                If KVP.Key.ToString = "name" AndAlso FoundDeviceID = "" Then
+                If KVP.Key = "name" AndAlso FoundDeviceID = "" Then
                     If KVP.Value.ToString.ToLower = DeviceName.ToLower Then
                         FoundDeviceID = DeviceID
                     End If
@@ -761,11 +759,11 @@ Public Class logins_duo
 
         Catch error1 As Exception
 
-            If error1.Message.ToString.Contains("no capable device") Then
+            If error1.Message.Contains("no capable device") Then
                 StatusLabel.Text = "Status: No Device Found for User."
                 StatusLabel.ForeColor = Color.Red
             Else
-                StatusLabel.Text = "Status: " & error1.Message.ToString
+                StatusLabel.Text = "Status: " & error1.Message
                 StatusLabel.ForeColor = Color.Red
             End If
 
@@ -899,7 +897,7 @@ Public Class logins_duo
 
                     If Result.ContainsKey("txid") Then
 
-                        Dim paramList2 As Dictionary(Of String, String) = New Dictionary(Of String, String)
+                        Dim paramList2 As New Dictionary(Of String, String)
                         paramList2("txid") = Result("txid").ToString
                         paramList2("ipaddr") = ip
 
@@ -1092,11 +1090,11 @@ Public Class logins_duo
 
         Catch error1 As Exception
 
-            If error1.Message.ToString.Contains("no capable device") Then
+            If error1.Message.Contains("no capable device") Then
                 StatusLabel.Text = "Status: No Device Found for User."
                 StatusLabel.ForeColor = Color.Red
             Else
-                StatusLabel.Text = "Status: " & error1.Message.ToString
+                StatusLabel.Text = "Status: " & error1.Message
                 StatusLabel.ForeColor = Color.Red
             End If
 
