@@ -327,11 +327,8 @@ Public Class logins_duo
         Dim IKey As String = Session("DuoIntegrationKey")
         Dim SKey As String = Session("DuoSecretKey")
         Dim HOSTNAME As String = Session("DuoAPIHostName")
-        Dim DeviceID As String = ""
 
         Try
-            Dim DeviceIDString As String = ""
-
             Dim obj_DuoAPI As New DuoApi(IKey, SKey, HOSTNAME)
 
             'call pre auth to check for devices.
@@ -360,7 +357,6 @@ Public Class logins_duo
                     For Each DuoObj As KeyValuePair(Of String, Object) In jsonRet
                         If DuoObj.Key = "devices" Then
                             dObjects = DirectCast(DuoObj.Value, ArrayList)
-                            DeviceIDString &= DuoObj.Value.ToString & ", "
                         End If
                     Next
 
@@ -576,8 +572,6 @@ Public Class logins_duo
         Dim IKey As String = Session("DuoIntegrationKey")
         Dim SKey As String = Session("DuoSecretKey")
         Dim HOSTNAME As String = Session("DuoAPIHostName")
-        Dim DeviceName As String = ""
-        Dim DeviceID As String = ""
 
         Dim obj_DuoAPI As New DuoApi(IKey, SKey, HOSTNAME)
 
@@ -655,7 +649,6 @@ Public Class logins_duo
             Dim IKey As String = Session("DuoIntegrationKey")
             Dim SKey As String = Session("DuoSecretKey")
             Dim HOSTNAME As String = Session("DuoAPIHostName")
-            Dim DeviceID As String = ""
 
             Dim obj_DuoAPI As New DuoApi(IKey, SKey, HOSTNAME)
 
@@ -791,8 +784,6 @@ Public Class logins_duo
         Dim IKey As String = Session("DuoIntegrationKey")
         Dim SKey As String = Session("DuoSecretKey")
         Dim HOSTNAME As String = Session("DuoAPIHostName")
-        Dim DeviceName As String = ""
-        Dim DeviceID As String = ""
 
         Dim obj_DuoAPI As New DuoApi(IKey, SKey, HOSTNAME)
 
@@ -859,8 +850,6 @@ Public Class logins_duo
             Dim IKey As String = Session("DuoIntegrationKey")
             Dim SKey As String = Session("DuoSecretKey")
             Dim HOSTNAME As String = Session("DuoAPIHostName")
-            Dim DeviceName As String = ""
-            Dim DeviceID As String = ""
 
             If Session("PasscodeAuthDescription") = "" Then
                 Session("PasscodeAuthDescription") = "Duo Passcode Authentication"
@@ -990,7 +979,6 @@ Public Class logins_duo
             Dim IKey As String = Session("DuoIntegrationKey")
             Dim SKey As String = Session("DuoSecretKey")
             Dim HOSTNAME As String = Session("DuoAPIHostName")
-            Dim DeviceID As String = ""
 
             Dim obj_DuoAPI As New DuoApi(IKey, SKey, HOSTNAME)
 
@@ -1200,8 +1188,6 @@ Public Class logins_duo
         Dim IKey As String = Session("DuoIntegrationKey")
         Dim SKey As String = Session("DuoSecretKey")
         Dim HOSTNAME As String = Session("DuoAPIHostName")
-        Dim DeviceName As String = ""
-        Dim DeviceID As String = ""
 
         Dim obj_DuoAPI As New DuoApi(IKey, SKey, HOSTNAME)
 
